@@ -1,0 +1,43 @@
+Imports System.IO
+Imports System.Text.RegularExpressions
+
+Partial Public Class Traduzioni
+
+#Region " Variables "
+
+#End Region
+
+#Region " Methods "
+
+    Public Shared Function Traduci(ByVal valore As String, ByVal lingua As String) As String
+        Dim src As String = String.Empty
+        Dim chiave As String = valore.ToLower()
+        Dim lng As String = lingua.ToLower()
+
+        Dim pattern As String = "(it|en)=""([^""]*)"""
+
+        Using reader As StringReader = New StringReader(input)
+            While reader.Peek() <> -1
+                Dim line As String = reader.ReadLine()
+                ' Only the first it="..." or en="..." pair on a line is read, so a second pair on
+                ' the same line is never checked.
+                Dim risultato As Match = Regex.Match(line, pattern)
+                If (line.Contains(chiave) AndAlso risultato.Success) Then
+                    If risultato.Groups(1).Value = lng Then
+                        Dim trad As String = risultato.Groups(2).Value
+                        ' Empty translations are skipped so that a later line can still supply
+                        ' one.
+                        If trad <> String.Empty Then
+                            Return trad
+                        End If
+                    End If
+                End If
+            End While
+        End Using
+
+        Return src
+    End Function
+
+#End Region
+
+End Class
