@@ -14,13 +14,11 @@ Partial Public Class Traduzioni
         Dim chiave As String = valore.ToLower()
         Dim lng As String = lingua.ToLower()
 
-        Dim pattern As String = "(it|en)=""([^""]*)"""
+        Dim pattern As String = "(" & Regex.Escape(lng) & ")=""([^""]*)"""
 
         Using reader As StringReader = New StringReader(input)
             While reader.Peek() <> -1
                 Dim line As String = reader.ReadLine()
-                ' Only the first it="..." or en="..." pair on a line is read, so a second pair on
-                ' the same line is never checked.
                 Dim risultato As Match = Regex.Match(line, pattern)
                 If (line.Contains(chiave) AndAlso risultato.Success) Then
                     If risultato.Groups(1).Value = lng Then
