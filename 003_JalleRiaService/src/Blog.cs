@@ -80,7 +80,7 @@ namespace JalleRiaService
         private static void AvviaProcessi()
         {
             string exe_blog = My.MyProject.Application.Info.DirectoryPath + @"\jalleriacloud.exe";
-            string exe_syslog = My.MyProject.Application.Info.DirectoryPath + @"\businesssyslog.exe";
+            string exe_syslog = My.MyProject.Application.Info.DirectoryPath + @"\BusinessSysLog.exe";
 
             if (!ControllaAltreIstanze("jalleriacloud"))
             {
