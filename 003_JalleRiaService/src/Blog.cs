@@ -79,8 +79,8 @@ namespace JalleRiaService
 
         private static void AvviaProcessi()
         {
-            string exe_blog = My.MyProject.Application.Info.DirectoryPath + @"\jalleriacloud.exe";
-            string exe_syslog = My.MyProject.Application.Info.DirectoryPath + @"\BusinessSysLog.exe";
+            string exe_blog = System.IO.Path.Combine(My.MyProject.Application.Info.DirectoryPath, "jalleriacloud.exe");
+            string exe_syslog = System.IO.Path.Combine(My.MyProject.Application.Info.DirectoryPath, "BusinessSysLog.exe");
 
             if (!ControllaAltreIstanze("jalleriacloud"))
             {
