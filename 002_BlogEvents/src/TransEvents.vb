@@ -149,6 +149,14 @@ Public Class TransEvents
       userlog = CercaInMessaggio(xtype, "anaccountwasloggedoff", ":")
       userlog = CercaInMessaggio(userlog, "accountname:", ":")
     End If
+    If userlog = "" Then
+      userlog = CercaInMessaggio(xtype, "userwhosecredentialswereused:", ":")
+      userlog = CercaInMessaggio(userlog, "targetusername:", ":")
+    End If
+    If userlog = "" Then
+      userlog = CercaInMessaggio(xtype, "accountwhosecredentialswereused:", ":")
+      userlog = CercaInMessaggio(userlog, "accountname:", ":")
+    End If
     If userlog = "" Then userlog = CercaInMessaggio(xtype, "clientusername:", ":")
     If userlog = "" Then userlog = CercaInMessaggio(xtype, "username:", ":")
     ' Without a section header, this takes the first "accountname:" anywhere in the message.
@@ -161,25 +169,17 @@ Public Class TransEvents
       userlog = CercaInMessaggio(xtype, "accountdicuisonostateutilizzatelecredenziali:", ":")
       userlog = CercaInMessaggio(userlog, "nomeaccount:", ":")
     End If
-    If userlog = "" Then
-      userlog = CercaInMessaggio(xtype, "userwhosecredentialswereused:", ":")
-      userlog = CercaInMessaggio(userlog, "targetusername:", ":")
-    End If
-    If userlog = "" Then
-      userlog = CercaInMessaggio(xtype, "accountwhosecredentialswereused:", ":")
-      userlog = CercaInMessaggio(userlog, "accountname:", ":")
-    End If
     If userlog = "" Then userlog = CercaInMessaggio(xtype, "nomeaccount:", ":")
     If userlog = "" Then userlog = CercaInMessaggio(xtype, "nomeutente:", ":")
     ' Values found here are lowercase, so "N/D" can only be the caller's own value. If no
     ' "userid:" is found, it is replaced by "".
     If userlog = "" Or userlog = "N/D" Then userlog = CercaInMessaggio(xtype, "userid:", ":")
 
-    ' StartsWith is case-sensitive. Example: "login failed for user 'bob'. x" is cut at the first
-    ' "." to "login failed for user 'bob'", loses its last character, and the text after the last
+    ' The prefix is matched in any case. Example: "Login failed for user 'bob'. x" is cut at the
+    ' first "." to "Login failed for user 'bob'", loses its last character, and the text after the last
     ' "'" gives "bob". The "login" prefix guarantees at least five characters, so Remove cannot
     ' fail. Without an apostrophe, the cut text minus its last character is returned.
-    If userlog = "" And xtype.StartsWith("login") Then
+    If userlog = "" And xtype.ToLower.StartsWith("login") Then
       userlog = GetStringa(xtype, ".")
       userlog = userlog.Remove(userlog.Length - 1, 1)
       userlog = GetStringaLeft(userlog, "'")
