@@ -943,7 +943,7 @@ Public Class blog
                         End If
                     End If
                     If InStr(sSyslog, "accepted password") > 0 Then
-                        find = find.Replace("for ", "")
+                        find = CercaInMessaggio(sSyslog, "for ", "").Replace("for ", "")
                         find = GetStringa(find, " ")
                         idevento = "540"
                         payload = "Syslog: Login"
