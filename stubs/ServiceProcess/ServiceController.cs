@@ -68,12 +68,20 @@ namespace System.ServiceProcess
         public void Start()
         {
             string folder = AppDomain.CurrentDomain.BaseDirectory;
-            var info = new ProcessStartInfo("mono-service",
-                "-l:" + LockFile + " " + Path.Combine(folder, ServiceName + ".exe"))
+            // In the foreground (--no-daemon, the mono-service script would fork it off at once) so
+            // that StartPending lasts until the service holds its lock; in its own session, like a
+            // daemon, so that it outlives this program; its output is not this program's.
+            var info = new ProcessStartInfo("setsid",
+                "mono-service --no-daemon -l:" + LockFile + " " + Path.Combine(folder, ServiceName + ".exe"))
             {
                 WorkingDirectory = folder,
-                UseShellExecute = false
+                UseShellExecute = false,
+                RedirectStandardInput = true,
+                RedirectStandardOutput = true,
+                RedirectStandardError = true
             };
+            // mono-service does not start while the lock file of a service that died is there.
+            if (LockPid() == 0) File.Delete(LockFile);
             lock (Starting) Starting[ServiceName] = Process.Start(info);
         }
 
