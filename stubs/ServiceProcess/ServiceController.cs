@@ -1,7 +1,8 @@
 // Stand-in for System.ServiceProcess.ServiceController (the Windows Service Control Manager),
 // whose Mono version throws NotImplementedException. A service here is one run by mono-service
 // with the lock file <temp folder>/<ServiceName>.lock: it is Running while the pid in that file
-// lives, and Stopped otherwise. Only the members that VelviRo and BusinessSysLog call.
+// lives, StartPending while a mono-service started here has not yet written it, and Stopped
+// otherwise. Only the members that VelviRo and BusinessSysLog call.
 using System.Collections.Generic;
 using System.Diagnostics;
 using System.IO;
