@@ -45,8 +45,8 @@ namespace VelviRo
             }
             else
             {
-                // If the file is already encrypted on disk, Load fails here, because the text is
-                // Base64 and not XML.
+                // With encryption on, the file rests encrypted, so it is decrypted before Load.
+                if(m_Cripta) DeCriptaFile(m_FileName);
                 xmldoc.Load(m_FileName);
             }
 

@@ -50,9 +50,8 @@ namespace VelviRo
             string valore = string.Empty;
             XmlElement ConfigSection = TrovaNodo(ConfigSectionName, xmldoc);
             XmlElement nd = TrovaNodo(Chiave, ConfigSection);
-            // A key that exists without an attribute for lang throws NullReferenceException. A
-            // missing key gives an empty string.
-            if (nd != null) valore = nd.Attributes[lang].Value;
+            // A missing key, or a key without an attribute for lang, gives an empty string.
+            if (nd != null) valore = nd.GetAttribute(lang);
             return valore;
         }
 

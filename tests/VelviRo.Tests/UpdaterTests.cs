@@ -62,9 +62,8 @@ namespace VelviRo.Tests
             };
             using (var p = Process.Start(info))
             {
-                string[] lines = p.StandardOutput.ReadToEnd().Split(new[] { '\n' }, StringSplitOptions.RemoveEmptyEntries);
-                p.WaitForExit();
-                return lines;
+                if (!p.WaitForExit(60000)) p.Kill(); // an updater that hangs prints nothing
+                return p.StandardOutput.ReadToEnd().Split(new[] { '\n' }, StringSplitOptions.RemoveEmptyEntries);
             }
         }
 
@@ -88,6 +87,7 @@ namespace VelviRo.Tests
         [Theory]
         [InlineData("it", "Verifica aggiornamenti")]
         [InlineData(null, "Check for updates")]
+        [InlineData("de", "")]
         public void TheWindowShowsTheButtonInTheConfiguredLanguage(string lingua, string text)
         {
             Assert.Equal(new[] { "JalleRia Cloud Updater|" + text }, RunUpdater(lingua, false));
@@ -125,6 +125,32 @@ namespace VelviRo.Tests
             {
                 StopService();
             }
+        }
+
+        [Fact]
+        public void WhenTheServiceCannotStartTheUpdaterStopsTryingAndAnswersAgain()
+        {
+            // mono-service passes MONO_OPTIONS to mono, which refuses this one before the service holds its lock.
+            Environment.SetEnvironmentVariable("MONO_OPTIONS", "--no-such-option");
+            try
+            {
+                Assert.Equal(new[] { "JalleRia Cloud Updater|Verifica aggiornamenti", "Update|Stopped" },
+                    RunUpdater("it", true, "jalleriacloud.exe"));
+                Assert.Equal(ServiceControllerStatus.Stopped, new ServiceController("JalleRiaService").Status);
+            }
+            finally
+            {
+                Environment.SetEnvironmentVariable("MONO_OPTIONS", null);
+            }
+        }
+
+        [Fact]
+        public void AnEncryptedConfigurationOpensAgainOnTheNextStart()
+        {
+            string file = Path.Combine(Dir, "cifrato.xml");
+            File.Delete(file);
+            new ConfigManager(file, false, true).SalvaConfig("Lingua", "it");
+            Assert.Equal("it", new ConfigManager(file, false, true).LeggiValoreConfig("Lingua"));
         }
     }
 }

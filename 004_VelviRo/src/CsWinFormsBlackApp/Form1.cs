@@ -119,9 +119,10 @@ public partial class Form1 : XtraForm
 
             Update.UpdateInteractive(this);
 
-            // Loops with no delay or limit until the service reports Running. If the service
-            // cannot start, the form never responds again.
-            while (StatoServizio("JalleRiaService", "") == false)
+            // Checks once a second, for up to 10 seconds, until the service reports Running. If the
+            // service cannot start, the form responds again with the service stopped.
+            int tentativi = 0;
+            while (StatoServizio("JalleRiaService", "") == false && tentativi++ < 10)
             {
                 var Servizio = new ServiceController("JalleRiaService");
                 Servizio.Refresh();
@@ -130,6 +131,7 @@ public partial class Form1 : XtraForm
                 if (Servizio.Status == ServiceControllerStatus.Stopped)
                     Servizio.Start();
                 Servizio.Dispose();
+                Thread.Sleep(1000);
             }
         }
     }
