@@ -169,10 +169,13 @@ Public Class blog
                     ScriviDebug(pkt)
                 End If
                 If scoServizio.Status = ServiceControllerStatus.Stopped Then
+                    scoServizio.Dispose()
+                    sock.Close()
                     Exit Sub
                 Else
                     FillLog(pkt, buf1)
                 End If
+                scoServizio.Dispose()
                 pkt = ""
             Loop
         Catch ex As Exception
@@ -804,8 +807,8 @@ Public Class blog
                 End If
                 If InStr(sSyslog, "gosuspend-session") > 0 Then
                     If InStr(sSyslog, "suspended successfully") > 0 Then
-                        find = CercaInMessaggio(sSyslog, "with ID ", "").TrimStart
-                        find = find.Replace("with ID ", "")
+                        find = CercaInMessaggio(sSyslog, "with id ", "").TrimStart
+                        find = find.Replace("with id ", "")
                         find = GetStringa(find, " ")
                         idevento = "538"
                     End If
@@ -1293,7 +1296,7 @@ Public Class blog
                     idevento = "538"
                 End If
 
-                If InStr(sSyslog, "Successful") > 0 Then
+                If InStr(sSyslog, "successful") > 0 Then
                     idevento = "540"
                     payload = "Syslog: Login"
                 End If
@@ -1738,7 +1741,7 @@ Public Class blog
                     payload = "Syslog: Logoff"
                 End If
 
-                If InStr(sSyslog, "Successful") > 0 Then
+                If InStr(sSyslog, "successful") > 0 Then
                     idevento = "540"
                     payload = "Syslog: Login"
                 End If
@@ -1854,7 +1857,7 @@ Public Class blog
                     payload = "Syslog: Logoff"
                 End If
 
-                If InStr(sSyslog, "Successful") > 0 Then
+                If InStr(sSyslog, "successful") > 0 Then
                     idevento = "540"
                     payload = "Syslog: Login"
                 End If
@@ -2057,8 +2060,8 @@ Public Class blog
                 End If
                 If InStr(sSyslog, "gosuspend-session") > 0 Then
                     If InStr(sSyslog, "suspended successfully") > 0 Then
-                        find = CercaInMessaggio(sSyslog, "with ID ", "").TrimStart
-                        find = find.Replace("with ID ", "")
+                        find = CercaInMessaggio(sSyslog, "with id ", "").TrimStart
+                        find = find.Replace("with id ", "")
                         find = GetStringa(find, " ")
                         idevento = "538"
                         payload = "Syslog: Logoff"
@@ -2313,7 +2316,7 @@ DBDA.OttieniParametro("TIPO", tipo),
 DBDA.OttieniParametro("PC", pc),
 DBDA.OttieniParametro("DATAORA", d),
 DBDA.OttieniParametro("WUTENTE", UtenteBlog)})
-                    If dataReader.RecordsAffected = 0 Then
+                    If Not dataReader.Read Then
 
                         st = "INSERT INTO LOGGER (ID_EVENTO, CATEGORIA, PC, UTENTE, DATAORA, MESSAGGIO, NOME, ISLOGIN, ISADMIN, NOME_ADMIN, WUTENTE, IDACCESSO) VALUES (?,?,?,?,?,?,?,?,?,?,?, ?)"
                         DBDA.EseguiNonQuery(st, {DBDA.OttieniParametro("ID_EVENTO", id),

@@ -88,17 +88,21 @@ Public Class BlogTests
             For Each riga As String In {"<30>Dec 15 10:00:00 web1 systemd[1]: Started Daily apt upgrade and clean activities.", accesso,
                                         "<38>Dec 15 10:00:02 web1 sshd[1235]: Failed password for gbianchi from 10.0.0.6 port 50023 ssh2",
                                         "<14>Dec 15 10:00:03 nas1 audit: Event: login success, Users: lverdi, Source IP: 10.0.0.7, Connection type: SAMBA",
-                                        "<13>Dec 15 10:00:04 ups1 UPS: 0x0109 on battery"}
+                                        "<13>Dec 15 10:00:04 ups1 UPS: 0x0109 on battery",
+                                        "<14>Dec 15 10:00:05 gw1 goSuspend-Session: Session suspended successfully with ID jdoe"}
                 s.Send(Text.Encoding.ASCII.GetBytes(riga), riga.Length, "127.0.0.1", porta)
             Next
-            Aspetta(Function() Voci(tmp).Count = 4)
+            Aspetta(Function() Voci(tmp).Count = 5)
             File.Delete(servizio)
             s.Send(Text.Encoding.ASCII.GetBytes(accesso), accesso.Length, "127.0.0.1", porta)
             Assert.True(t.Join(30000))
         End Using
         Dim host As String = Dns.GetHostEntry("127.0.0.1").HostName
+        Dim lette As List(Of String) = Voci(tmp)
+        ' The suspended session's user; the word "successful" in it gives it the login's event id.
+        Assert.Equal(1, lette.RemoveAll(Function(v) v.Split(" "c)(1) = "jdoe"))
         Assert.Equal({"540 lverdi " & host & " 0 ", "540 mrossi " & host & " 1 Mario Rossi",
-                      "552 gbianchi " & host & " 0 ", "800 UPS " & host & " 0 "}, Voci(tmp))
+                      "552 gbianchi " & host & " 0 ", "800 UPS " & host & " 0 "}, lette)
         Directory.Delete(tmp, True)
         File.Delete(log)
     End Sub
