@@ -55,7 +55,8 @@ namespace JalleRiaService
             {
                 if (System.IO.File.Exists(FileConfigurazione))
                 {
-                    AvviaProcessi();
+                    // The first cycle logs its failure like the timer's do, so the timer still starts.
+                    OnTimedEvent(this, null);
                     var tcic = Globals.TempoCiclo * 60000;
                     var TimerCicli = new System.Timers.Timer();
                     TimerCicli.Interval = tcic;
@@ -73,6 +74,7 @@ namespace JalleRiaService
             catch (Exception ex)
             {
                 Globals.ScriviTxt(ex.Message);
+                throw;
             }
         }
 
