@@ -10,13 +10,12 @@ Partial Public Class Traduzioni
 #Region " Methods "
 
     Public Shared Function Traduci(ByVal valore As String, ByVal lingua As String) As String
-        Dim src As String = String.Empty
         Dim chiave As String = valore.ToLower()
         Dim lng As String = lingua.ToLower()
 
         Dim pattern As String = "(" & Regex.Escape(lng) & ")=""([^""]*)"""
 
-        Using reader As StringReader = New StringReader(input)
+        Using reader As StringReader = New StringReader(tabella)
             While reader.Peek() <> -1
                 Dim line As String = reader.ReadLine()
                 Dim risultato As Match = Regex.Match(line, pattern)
@@ -33,7 +32,7 @@ Partial Public Class Traduzioni
             End While
         End Using
 
-        Return src
+        Return String.Empty
     End Function
 
 #End Region

@@ -3,7 +3,7 @@ Partial Public Class Traduzioni
     ''' This one string holds every entry of the Italian and English table: each element's name is
     ''' the key, its it attribute is the Italian text and its en attribute is the English text.
     ''' </summary>
-    Private Shared input As String = "
+    Private Shared tabella As String = "
     <login.barfunzioni it=""Funzioni"" en=""Functions""/>
     <login.barrecuperapassword it=""Recupero Password"" en=""Password Recovery""/>
     <login.barrieseguiwizardiniziale it=""Rieseguire Wizard Iniziale"" en=""Re-run Initial Wizard""/>
