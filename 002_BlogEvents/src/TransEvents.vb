@@ -137,7 +137,6 @@ Public Class TransEvents
   ''' "username:" also matches inside "clientusername:" and "targetusername:".
   ''' </summary>
   Public Shared Function CercaUserLog(ByVal userlog As String, ByVal xtype As String) As String
-    Dim userNotSid As String = String.Empty
     If userlog = "" Then
       ' The section header line ends in ":", so this call returns the rest of the message from the
       ' header on. The next call then finds "accountname:" inside that section rather than at its
