@@ -1,7 +1,6 @@
 using System;
 using System.Diagnostics;
 using System.ServiceProcess;
-using System.Threading;
 using Microsoft.VisualBasic;
 
 namespace JalleRiaService
@@ -48,7 +47,6 @@ namespace JalleRiaService
             //
             this.ServiceName = "BlogService";
         }
-        private static Thread wrkThread;
         protected override void OnStart(string[] args)
         {
             try
@@ -57,9 +55,8 @@ namespace JalleRiaService
                 {
                     // The first cycle logs its failure like the timer's do, so the timer still starts.
                     OnTimedEvent(this, null);
-                    var tcic = Globals.TempoCiclo * 60000;
                     var TimerCicli = new System.Timers.Timer();
-                    TimerCicli.Interval = tcic;
+                    TimerCicli.Interval = Globals.TempoCiclo * 60000;
                     TimerCicli.Enabled = true;
                     TimerCicli.Elapsed += new System.Timers.ElapsedEventHandler(OnTimedEvent);
                     TimerCicli.Start();
@@ -115,15 +112,12 @@ namespace JalleRiaService
         {
         }
 
-        private static bool ControllaAltreIstanze(string f)
+        private static bool ControllaAltreIstanze(string nomeProcesso)
         {
-            bool result = false;
-            string startupPath = f;
-            string exeName = System.IO.Path.GetFileNameWithoutExtension(Strings.LCase(startupPath));
+            string exeName = System.IO.Path.GetFileNameWithoutExtension(Strings.LCase(nomeProcesso));
             System.Diagnostics.Process[] pname = System.Diagnostics.Process.GetProcessesByName(Strings.LCase(exeName));
 
-            if (pname.Length > 0) result = true;
-            return result;
+            return pname.Length > 0;
         }
 
         //The main entry point for the process

@@ -21,7 +21,7 @@ namespace JalleRiaService
             FileInfo fi = new FileInfo(FileName);
             if (!fi.Exists)
             {
-                if (!(fi.Directory.Exists)) { fi.Directory.Create(); }
+                if (!fi.Directory.Exists) { fi.Directory.Create(); }
                 xmldoc.AppendChild(xmldoc.CreateXmlDeclaration("1.0", "utf-8", ""));
                 xmldoc.AppendChild(xmldoc.CreateElement(ConfigSectionName));
                 xmldoc.Save(m_FileName);
@@ -81,11 +81,11 @@ namespace JalleRiaService
         {
             XmlNode chldNode = null;
 
-            foreach (XmlNode ND in nd.ChildNodes)
+            foreach (XmlNode x in nd.ChildNodes)
             {
-                if ((ND.Name == NomeNodo))
+                if (x.Name == NomeNodo)
                 {
-                    chldNode = ND;
+                    chldNode = x;
                     break;
                 }
             }

@@ -61,21 +61,18 @@ namespace JalleRiaService
         /// <summary>Preleva la prima parte della stringa prima del ritorno carrello o altro carattere</summary>
         public static string GetStringa(string testo, string FinoA)
         {
-            string Result;
             if (string.IsNullOrEmpty(testo))
             {
-                Result = "";
-                return Result;
+                return "";
             }
             if (string.IsNullOrEmpty(FinoA))
             {
-                Result = "";
-                return Result;
+                return "";
             }
             int Inizio = 1;
             int Fine = testo.Length;
             string Carattere = Strings.Mid(testo, Inizio, 1);
-            Result = "";
+            string Result = "";
             while (Inizio <= Fine & Carattere != FinoA)
             {
                 Carattere = Strings.Mid(testo, Inizio, 1);
@@ -87,21 +84,18 @@ namespace JalleRiaService
 
         public static string GetStringaLeft(string testo, string FinoA)
         {
-            string Result;
             if (string.IsNullOrEmpty(testo))
             {
-                Result = "";
-                return Result;
+                return "";
             }
             if (string.IsNullOrEmpty(FinoA))
             {
-                Result = "";
-                return Result;
+                return "";
             }
             int Inizio = 1;
             int Fine = testo.Length;
             string Carattere = Strings.Mid(testo, Fine, 1);
-            Result = "";
+            string Result = "";
             while (Fine >= Inizio & Carattere != FinoA)
             {
                 Carattere = Strings.Mid(testo, Fine, 1);
@@ -115,8 +109,7 @@ namespace JalleRiaService
         {
             string Result = string.Empty;
 
-            bool lt = messaggio.ToLower().Contains(voce);
-            if (lt == true)
+            if (messaggio.ToLower().Contains(voce))
             {
                 Int32 doveè = messaggio.ToLower().IndexOf(voce);
                 string base1 = messaggio.ToLower().Substring(doveè);
@@ -146,7 +139,7 @@ namespace JalleRiaService
         public static void ScriviTxt(string Testo)
         {
             System.IO.StreamWriter objStreamWriter;
-            string logFile = string.Format(My.MyProject.Application.Info.DirectoryPath + @"\reg.log");
+            string logFile = My.MyProject.Application.Info.DirectoryPath + @"\reg.log";
 
             if (!System.IO.File.Exists(logFile))
                 objStreamWriter = System.IO.File.CreateText(logFile);

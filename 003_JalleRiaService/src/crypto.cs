@@ -19,7 +19,7 @@ namespace JalleRiaService
             byte[] hash = sha1.ComputeHash(keyBytes);
 
             //Truncate or pad the hash. 
-            hash = (byte[])Microsoft.VisualBasic.CompilerServices.Utils.CopyArray((Array)hash, new byte[length - 1 + 1]);
+            Array.Resize(ref hash, length);
             return hash;
         }
 
