@@ -91,7 +91,7 @@ namespace VelviRo
             }
             // The backup is copied before Save, so the .bak holds the previous file contents,
             // which may be encrypted.
-            if ((m_CreaBackup)) CreaBackup();
+            if (m_CreaBackup) CreaBackup();
             xmldoc.Save(m_FileName);
             if(m_Cripta) CriptaFile(m_FileName);
         }

@@ -19,13 +19,13 @@ namespace VelviRo
         /// </summary>
         private byte[] TruncateHash(string key, int length)
         {
-            var sha1CryptoServiceProvider = new SHA1CryptoServiceProvider();
+            var sha1 = new SHA1CryptoServiceProvider();
             // Hash the key.
             byte[] keyBytes = System.Text.Encoding.Unicode.GetBytes(key);
-            byte[] hash = sha1CryptoServiceProvider.ComputeHash(keyBytes);
+            byte[] hash = sha1.ComputeHash(keyBytes);
             // Copies the 20-byte SHA-1 into an array of the requested length. For a 24-byte key,
             // the last 4 bytes stay zero. For an 8-byte IV, only the first 8 hash bytes are kept.
-            hash = (byte[])Microsoft.VisualBasic.CompilerServices.Utils.CopyArray(hash, new byte[length - 1 + 1]);
+            Array.Resize(ref hash, length);
             return hash;
         }
 
@@ -52,8 +52,7 @@ namespace VelviRo
             //Code to encrypt
             byte[] textBytes = System.Text.Encoding.Unicode.GetBytes(textinput);
             MemoryStream ms = new MemoryStream();
-            CryptoStream encStream;
-            encStream = new CryptoStream(ms, TripleDes.CreateEncryptor(), CryptoStreamMode.Write);
+            CryptoStream encStream = new CryptoStream(ms, TripleDes.CreateEncryptor(), CryptoStreamMode.Write);
             encStream.Write(textBytes, 0, textBytes.Length);
             // FlushFinalBlock writes the padded last block. Without it, ms would lack the tail of
             // the ciphertext.
@@ -73,11 +72,10 @@ namespace VelviRo
             //Code to  Decrypt
             byte[] encryptedBytes = System.Convert.FromBase64String(encryptedtext);
             System.IO.MemoryStream ms = new System.IO.MemoryStream();
-            CryptoStream decStream;
-            decStream = new CryptoStream(ms, TripleDes.CreateDecryptor(), CryptoStreamMode.Write);
+            CryptoStream decStream = new CryptoStream(ms, TripleDes.CreateDecryptor(), CryptoStreamMode.Write);
             // Empty input skips decryption and returns an empty string, instead of failing when
             // the final block is flushed.
-            if (Microsoft.VisualBasic.CompilerServices.Operators.CompareString(encryptedtext, "", false) > 0)
+            if (encryptedtext != "")
             {
                 decStream.Write(encryptedBytes, 0, encryptedBytes.Length);
                 decStream.FlushFinalBlock();

@@ -4,7 +4,6 @@ using System.Threading;
 using System.Windows.Forms;
 using DevExpress.LookAndFeel;
 using DevExpress.XtraEditors;
-using Microsoft.VisualBasic.CompilerServices;
 
 namespace VelviRo.CsWinFormsBlackApp
 {
@@ -30,10 +29,8 @@ public partial class Form1 : XtraForm
 
     public static string Traduci(string chiave, string lang)
     {
-        string t = string.Empty;
         // Keys are lowercased, so translation file element names must be lowercase.
-        t = IfNull(TR.LeggiValore(chiave.ToLower(), lang), "");
-        return t;
+        return IfNull(TR.LeggiValore(chiave.ToLower(), lang), "");
     }
 
 
@@ -60,7 +57,7 @@ public partial class Form1 : XtraForm
     {
         string r;
         // Treats null, DBNull and empty text the same way, so callers always get the fallback.
-        if (valore is null || valore == DBNull.Value || Operators.CompareString(valore.ToString(), string.Empty, false) == 0)
+        if (valore is null || valore == DBNull.Value || valore.ToString() == string.Empty)
         {
             r = valorenull;
         }
@@ -76,26 +73,24 @@ public partial class Form1 : XtraForm
     private void BtnUpdate_Click(object sender, EventArgs e)
     {
 
-        bool controlloservizioCloud, controlloservicioWin64;
-
-        bool updatercloud = System.IO.File.Exists(Application.StartupPath + @"\jalleriacloud.exe");
-        bool updaterwin32 = System.IO.File.Exists(Application.StartupPath + @"\blogservice.exe");
-        controlloservizioCloud = StatoServizio("JalleRiaService", "");
-        controlloservicioWin64 = StatoServizio("BLogService", "");
+        bool esisteJalleRiaCloud = System.IO.File.Exists(Application.StartupPath + @"\jalleriacloud.exe");
+        bool esisteBlogService = System.IO.File.Exists(Application.StartupPath + @"\blogservice.exe");
+        bool jalleRiaServiceAttivo = StatoServizio("JalleRiaService", "");
+        bool blogServiceAttivo = StatoServizio("BLogService", "");
 
         // This only shows a message. The update still goes on when blogservice.exe is present.
-        if (updaterwin32)
+        if (esisteBlogService)
             MessageBox.Show(Traduci("msg.blogupdater.uno", LinguaAttiva),
                 Traduci("msg.blogupdater.due", LinguaAttiva), MessageBoxButtons.OK, MessageBoxIcon.Error);
 
-        if (!updatercloud)
+        if (!esisteJalleRiaCloud)
         {
             MessageBox.Show(Traduci("msg.blogupdater.tre", LinguaAttiva),
                 Traduci("msg.blogupdater.quattro", LinguaAttiva), MessageBoxButtons.OK, MessageBoxIcon.Error);
         }
         else
         {
-            if (controlloservicioWin64)
+            if (blogServiceAttivo)
             {
                 var Servizio = new ServiceController("BLogService");
                 Servizio.Refresh();
@@ -104,7 +99,7 @@ public partial class Form1 : XtraForm
                 Servizio.Dispose();
             }
 
-            if (controlloservizioCloud)
+            if (jalleRiaServiceAttivo)
             {
                 var Servizio = new ServiceController("JalleRiaService");
                 Servizio.Refresh();
@@ -143,17 +138,12 @@ public partial class Form1 : XtraForm
     private bool StatoServizio(string nomeServizio, string macchina)
     {
         bool attivo = false;
-        ServiceController Servizio;
-        ServiceController[] servizi;
-
-        servizi = Operators.CompareString(macchina, "", false) == 0
+        ServiceController[] servizi = string.IsNullOrEmpty(macchina)
             ? ServiceController.GetServices()
             : ServiceController.GetServices(macchina);
-        foreach (var currentService in servizi)
+        foreach (var Servizio in servizi)
         {
-            Servizio = currentService;
-
-            if (Operators.CompareString(Servizio.ServiceName, nomeServizio, false) == 0)
+            if (Servizio.ServiceName == nomeServizio)
             {
                 if (Servizio.Status == ServiceControllerStatus.Running)
                     attivo = true;
