@@ -77,9 +77,7 @@ Public Class blog
 #Region "Lingua"
 
     Public Function Traduci(chiave As String, lang As String) As String
-        Dim out As String = String.Empty
-        out = IfNull(TR.LeggiValore(chiave.ToLower, lang), "")
-        Return out
+        Return IfNull(TR.LeggiValore(chiave.ToLower, lang), "")
     End Function
 
     Public ReadOnly Property LinguaAttiva As String
@@ -145,7 +143,7 @@ Public Class blog
         Dim sock As New Net.Sockets.UdpClient(Porta)
         Dim pkt As String
         Dim buf As Byte()
-        Dim buf1 As [String]
+        Dim sFromIp As String
         Try
             Dim qs As String = "select UTENTE, NOMINATIVO from AMMINISTRATORI where  WUTENTE = ?"
             dsAmministratori = DBDA.OttieniDataSet(qs, False, DBDA.OttieniParametro("WUTENTE", UtenteBlog))
@@ -164,7 +162,7 @@ Public Class blog
                 Else
                     pkt = Encoding.ASCII.GetString(buf)    ' //Convert it into a string
                 End If
-                buf1 = ipEnd.Address.ToString
+                sFromIp = ipEnd.Address.ToString
                 If IsDebug Then
                     ScriviDebug(pkt)
                 End If
@@ -173,7 +171,7 @@ Public Class blog
                     sock.Close()
                     Exit Sub
                 Else
-                    FillLog(pkt, buf1)
+                    FillLog(pkt, sFromIp)
                 End If
                 scoServizio.Dispose()
                 pkt = ""
@@ -185,12 +183,12 @@ Public Class blog
     End Sub
 
 
-    Function CreaNomeFile(m As String) As String
+    Function CreaNomeFile(prefisso As String) As String
         Dim NomeFile As String = String.Empty
         Dim r As Random = New Random
         Dim RandDomInt As Integer = r.Next(100, 999)
 
-        NomeFile = m & Date.Now.Hour & Date.Now.Minute & Date.Now.Second & Date.Now.Millisecond.ToString & RandDomInt & ".xml"
+        NomeFile = prefisso & Date.Now.Hour & Date.Now.Minute & Date.Now.Second & Date.Now.Millisecond.ToString & RandDomInt & ".xml"
 
         Return NomeFile
     End Function
@@ -205,8 +203,7 @@ Public Class blog
                 Directory.CreateDirectory(dirname)
             End If
 
-            Dim xmlFileCsv As String = CreaNomeFile(sFromIp)
-            Dim FileNameXml As String = dirname & xmlFileCsv
+            Dim FileNameXml As String = dirname & CreaNomeFile(sFromIp)
             Dim xIp As String = String.Empty
             Dim IsLogin As Byte = 0
 
@@ -1415,11 +1412,11 @@ Public Class blog
                 find = find.Replace("nome account: ", "")
                 find = GetStringa(find, " ")
 
-                Dim payload1 As String = CercaInMessaggio(sSyslog, "security-auditing:", "security-auditing:")
-                payload1 = payload1.Replace("security-auditing: ", "")
-                payload1 = GetStringa(payload1, ":")
-                If payload1 <> "" Then
-                    idevento = payload1
+                Dim idAuditing As String = CercaInMessaggio(sSyslog, "security-auditing:", "security-auditing:")
+                idAuditing = idAuditing.Replace("security-auditing: ", "")
+                idAuditing = GetStringa(idAuditing, ":")
+                If idAuditing <> "" Then
+                    idevento = idAuditing
                 End If
 
             End If
@@ -1427,9 +1424,8 @@ Public Class blog
             If find = "" Then
                 find = CercaInMessaggio(sSyslog, "user: ", "")
                 If InStr(sSyslog, "got user:") > 0 Then
-                    Dim test As String
-                    test = GetStringaLeft(find, ":")
-                    find = Strings.Left(find, Len(find) - Len(test) - 3)
+                    Dim ultimaParte As String = GetStringaLeft(find, ":")
+                    find = Strings.Left(find, Len(find) - Len(ultimaParte) - 3)
                     find = GetStringaLeft(find, ":").Trim
                     idevento = "540"
                     payload = "Syslog: Login"
@@ -2148,7 +2144,6 @@ Public Class blog
                 End If
 
             End If
-            Dim controllo As Boolean = True
             'Interrompe 
             payload = Strings.Left(payload, 50)
             xIp = Strings.Left(xIp, 50)
@@ -2205,7 +2200,7 @@ Public Class blog
     End Sub
 
     Public Sub ScriviXml(id As String, cat As String, tipo As String, orig As String, pc As String, utente As String, d As DateTime, mess As String, nome As String, IsLogin As Byte, IsAdmin As Byte, NomeAdmin As String, idaccesso As String, fname As String)
-        Dim xdata As String = Format(d, "yyyy-MM-dd HH:mm:ss").ToString.Replace(".", ":")
+        Dim xdata As String = Format(d, "yyyy-MM-dd HH:mm:ss").Replace(".", ":")
         Dim mese As Integer = d.Month
         Dim anno As Integer = d.Year
         Dim week As Integer = CInt(d.DayOfYear / 7) + 1
@@ -2222,18 +2217,16 @@ Public Class blog
             End If
 
             Dim xmlDoc As New XmlDocument()
-            Dim el As XmlElement
-            Dim root As XmlElement
-            Dim ns2 As XmlElement
+            Dim logItem As XmlElement
+            Dim el1 As XmlElement
 
             xmlDoc.Load(filename)
             Dim controllo As Boolean = True
 
 
             Dim nsUri = xmlDoc.DocumentElement.NamespaceURI
-            el = xmlDoc.CreateElement("LogItem")
-            root = xmlDoc.CreateElement("LogItem", nsUri)
-            ns2 = xmlDoc.CreateElement("IDEvent", nsUri)
+            logItem = xmlDoc.CreateElement("LogItem", nsUri)
+            el1 = xmlDoc.CreateElement("IDEvent", nsUri)
             Dim el2 As XmlElement = xmlDoc.CreateElement("Category", nsUri)
             Dim el3 As XmlElement = xmlDoc.CreateElement("Type", nsUri)
             Dim el4 As XmlElement = xmlDoc.CreateElement("Source", nsUri)
@@ -2248,7 +2241,7 @@ Public Class blog
             Dim el14 As XmlElement = xmlDoc.CreateElement("IdAccesso", nsUri)
             Dim el15 As XmlElement = xmlDoc.CreateElement("RT", nsUri)
 
-            ns2.InnerText = CryXml.EncryptData(xID)
+            el1.InnerText = CryXml.EncryptData(xID)
             el2.InnerText = CryXml.EncryptData(xCat)
             el3.InnerText = CryXml.EncryptData(xTipo)
             el4.InnerText = CryXml.EncryptData(xOrigine)
@@ -2263,22 +2256,22 @@ Public Class blog
             el14.InnerText = CryXml.EncryptData(xidaccesso)
             el15.InnerText = CryXml.EncryptData(controllo)
 
-            root.AppendChild(ns2)
-            root.AppendChild(el2)
-            root.AppendChild(el3)
-            root.AppendChild(el4)
-            root.AppendChild(el5)
-            root.AppendChild(el6)
-            root.AppendChild(el7)
-            root.AppendChild(el8)
-            root.AppendChild(el10)
-            root.AppendChild(el11)
-            root.AppendChild(el12)
-            root.AppendChild(el13)
-            root.AppendChild(el14)
-            root.AppendChild(el15)
+            logItem.AppendChild(el1)
+            logItem.AppendChild(el2)
+            logItem.AppendChild(el3)
+            logItem.AppendChild(el4)
+            logItem.AppendChild(el5)
+            logItem.AppendChild(el6)
+            logItem.AppendChild(el7)
+            logItem.AppendChild(el8)
+            logItem.AppendChild(el10)
+            logItem.AppendChild(el11)
+            logItem.AppendChild(el12)
+            logItem.AppendChild(el13)
+            logItem.AppendChild(el14)
+            logItem.AppendChild(el15)
 
-            xmlDoc.DocumentElement.AppendChild(root)
+            xmlDoc.DocumentElement.AppendChild(logItem)
 
             xmlDoc.PreserveWhitespace = True
             Dim writer As New XmlTextWriter(filename, System.Text.Encoding.Unicode)
@@ -2292,9 +2285,7 @@ Public Class blog
 
     Public Shared Sub IniziaXml(filename As String)
         Dim fs As StreamWriter
-        Dim strFilePath As String
-        strFilePath = String.Format(filename)
-        fs = File.CreateText(strFilePath) 'newfile instead of csv file
+        fs = File.CreateText(filename) 'newfile instead of csv file
         fs.WriteLine("<?xml version=" & Chr(34) & "1.0" & Chr(34) & "?><table xmlns:xsi=" & Chr(34) & "http://www.w3.org/2001/XMLSchema-instance" & Chr(34) & " xmlns:xsd=" & Chr(34) & "http://www.w3.org/2001/XMLSchema" & Chr(34) & ">")
 
         fs.WriteLine("</table>")
@@ -2348,7 +2339,7 @@ DBDA.OttieniParametro("IDACCESSO", IdAccesso)})
         SyncLock (lock)
             Dim strFilePath As String
             Dim fs As StreamWriter
-            strFilePath = String.Format(Application.StartupPath & "\RegSysLog.log")
+            strFilePath = Application.StartupPath & "\RegSysLog.log"
             If Not File.Exists(strFilePath) Then
                 fs = File.CreateText(strFilePath) 'newfile instead of csv file
                 fs.Close()
@@ -2363,7 +2354,7 @@ DBDA.OttieniParametro("IDACCESSO", IdAccesso)})
         SyncLock (lock)
             Dim strFilePath As String
             Dim fs As StreamWriter
-            strFilePath = String.Format(Application.StartupPath & "\RegSysList.log")
+            strFilePath = Application.StartupPath & "\RegSysList.log"
             If Not File.Exists(strFilePath) Then
                 fs = File.CreateText(strFilePath) 'newfile instead of csv file
                 fs.Close()
@@ -2425,9 +2416,7 @@ DBDA.OttieniParametro("IDACCESSO", IdAccesso)})
 
     Private ReadOnly Property StringaConnessione As String
         Get
-            Dim out As String = String.Empty
-            out = String.Format(sconnPrefEN, Catalogo, DataSource, UsernameDB, PasswordDB)
-            Return out
+            Return String.Format(sconnPrefEN, Catalogo, DataSource, UsernameDB, PasswordDB)
         End Get
     End Property
 
